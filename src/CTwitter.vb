@@ -56,7 +56,7 @@ Public Class CTwitter
 
       ' --- Trace --- 
       strTrace = "Tweet posted"
-      ___PSDebug.Append(strTrace, DebugMode.Normal, DebugIndent.Outdent)
+      ___PSDebug.Append(strTrace, DebugMode.Normal, DebugIndent.None)
       ' --- End of Trace --- 
 
 
