@@ -4,7 +4,6 @@
 ' after the machine's user.
 Imports System.IO
 Imports System.Linq.Expressions
-Imports System.Reflection
 Imports System.Xml.Serialization
 
 Namespace LinqToTwitter
