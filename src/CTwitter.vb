@@ -177,7 +177,7 @@ Public Class CTwitter
                       And tw.IncludeRetweets = True _
                       And tw.IncludeEntities = True _
                       And tw.ScreenName = UserName _
-                       And CDbl(tw.StatusID) > CDbl(ldecTweetID) _
+                       And CDec(tw.StatusID) > ldecTweetID _
                  Order By tw.CreatedAt Ascending _
                       Select tw
 

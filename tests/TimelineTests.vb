@@ -47,13 +47,13 @@ Public Class TimelineTests
                           New Uri(photo).AbsoluteUri & "</MediaUrl></MediaEntity></MediaEntities></Entities>"
     File.WriteAllText(Environment.GetEnvironmentVariable("TWITTER_STORE"),
       "<ArrayOfStatus>" &
-      "<Status><StatusID>7</StatusID><ScreenName>alice</ScreenName><Text>third</Text><CreatedAt>2026-01-03T10:00:00</CreatedAt>" & media & "</Status>" &
-      "<Status><StatusID>5</StatusID><ScreenName>alice</ScreenName><Text>first</Text><CreatedAt>2026-01-01T10:00:00</CreatedAt></Status>" &
-      "<Status><StatusID>6</StatusID><ScreenName>alice</ScreenName><Text>second</Text><CreatedAt>2026-01-02T10:00:00</CreatedAt>" & media & "</Status>" &
+      "<Status><StatusID>1600000000000000007</StatusID><ScreenName>alice</ScreenName><Text>third</Text><CreatedAt>2026-01-03T10:00:00</CreatedAt>" & media & "</Status>" &
+      "<Status><StatusID>1600000000000000005</StatusID><ScreenName>alice</ScreenName><Text>first</Text><CreatedAt>2026-01-01T10:00:00</CreatedAt></Status>" &
+      "<Status><StatusID>1600000000000000006</StatusID><ScreenName>alice</ScreenName><Text>second</Text><CreatedAt>2026-01-02T10:00:00</CreatedAt>" & media & "</Status>" &
       "</ArrayOfStatus>")
     Dim twitter As CTwitter = SignedIn()
 
-    Dim since As List(Of CTwitter.PsqTweet) = twitter.GetTweetsSinceID("alice", "5")
+    Dim since As List(Of CTwitter.PsqTweet) = twitter.GetTweetsSinceID("alice", "1600000000000000005")
     Assert.Equal({"second", "third"}, since.Select(Function(t) t.Text))
     For Each tweet In since
       Assert.Equal(File.ReadAllBytes(photo), File.ReadAllBytes(tweet.LocalImagePath))
