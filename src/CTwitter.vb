@@ -197,6 +197,7 @@ Public Class CTwitter
         Tweet.Text = tw.Text
         Tweet.User = tw.ScreenName
         Tweet.ID = tw.StatusID
+        Tweet.Status = enTweetStatus.OK
 
 
         ' --- Trace --- 
