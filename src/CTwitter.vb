@@ -400,6 +400,8 @@ Public Class CTwitter
       ' --- End of Trace --- 
 
       fileName = ""
+    Finally
+      webClient.Dispose()
     End Try
 
     ' --- Trace --- 
