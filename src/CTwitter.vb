@@ -51,8 +51,7 @@ Public Class CTwitter
       ' A new context is built on every call so that it always uses the current authoriser,
       ' including one rebuilt by Authorise(True).
       mTwitterContext = New TwitterContext(mTwitterAuthoriser)
-      Dim tweet As Status
-      tweet = mTwitterContext.UpdateStatus(strTweet)
+      mTwitterContext.UpdateStatus(strTweet)
 
       ' --- Trace --- 
       strTrace = "Tweet posted"
