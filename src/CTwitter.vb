@@ -209,8 +209,6 @@ Public Class CTwitter
         ___PSDebug.Append(strTrace, DebugMode.Normal, DebugIndent.None)
         ' --- End of Trace --- 
 
-        Dim mediaURL As String
-
         Media = tw.Entities.MediaEntities
 
         Dim md As MediaEntity
